@@ -43,8 +43,8 @@ Public Enum FormMode
 End Enum
 
 Public Interface IRecordSetBase
-	ReadOnly Property Item(ByVal Index As Integer) As String
-	ReadOnly Property Item(ByVal FieldName As String) As String
+	Default ReadOnly Property Item(ByVal Index As Integer) As String
+	Default ReadOnly Property Item(ByVal FieldName As String) As String
 	ReadOnly Property EOF() As Boolean
 
 	Function MoveNext() As Boolean

@@ -79,11 +79,11 @@ PROC_ERR:
                 lDcb.BaudRate = piBaudRate
                 lDcb.ByteSize = 8
                 Select Case piParity
-                    Case PARITY_NONE : lDcb.Parity = PARITY_NONE
-                    Case PARITY_EVEN : lDcb.Parity = PARITY_EVEN
-                    Case PARITY_ODD : lDcb.Parity = PARITY_ODD
+                    Case NOPARITY : lDcb.Parity = NOPARITY
+                    Case EVENPARITY : lDcb.Parity = EVENPARITY
+                    Case ODDPARITY : lDcb.Parity = ODDPARITY
                     ' Any parity value other than the three known ones falls back to no parity.
-                    Case Else : lDcb.Parity = PARITY_NONE
+                    Case Else : lDcb.Parity = NOPARITY
                 End Select
                 lDcb.StopBits = ONESTOPBIT
 

@@ -14,6 +14,8 @@ Partial Module bmBase
     Public gUserName As String
     Public gUserPwd As String
     Public gGrpID As String
+    Public gLangNo As String = ""
+    Public gNullStr As String = vbNullString
 #Region "INTERNET CONSTANTS"
     Const INTERNET_OPEN_TYPE_PRECONFIG = 0 '   use registry configuration
     Const INTERNET_OPEN_TYPE_DIRECT = 1 '   direct to net
@@ -64,8 +66,6 @@ Partial Module bmBase
     ByVal hProcess As Long, ByVal lpExitCode As Long) _
     As Long
 
-    Private Declare Function GetPrivateProfileString Lib "kernel32.dll" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-    Private Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
     Private Declare Function GetModuleFileName Lib "kernel32" Alias _
       "GetModuleFileNameA" (ByVal hModule As Long, _
       ByVal lpFileName As String, ByVal nSize As Long) As Long
@@ -94,6 +94,8 @@ Partial Module bmBase
     Public Const EVENPARITY As Integer = 2
     Public Const ODDPARITY As Integer = 1
     Const ONESTOPBIT As Integer = 0
+    Const INVALID_HANDLE_VALUE As Integer = -1
+    Const FILE_SHARE_NONE As Integer = 0
 
     Public gWorkDir As String = "C:\APClient"
     Public gLOGFile As String = "Log.txt"
@@ -198,8 +200,8 @@ Partial Module bmBase
         On Error GoTo ErrorHandler
         CheckCRLF = False
         If InStr(1, psText, vbCrLf) >= 1 Then Exit Function
-        If InStr(1, psText, Chr$(10)) >= 1 Then Exit Function
-        If InStr(1, psText, Chr$(13)) >= 1 Then Exit Function
+        If InStr(1, psText, Chr(10)) >= 1 Then Exit Function
+        If InStr(1, psText, Chr(13)) >= 1 Then Exit Function
         CheckCRLF = True
         Exit Function
 ErrorHandler:
@@ -225,8 +227,8 @@ ErrorHandler:
         If Trim$(psText) = "" Then Exit Function
         lsBuf = psText
         lsBuf = Replace(lsBuf, vbCrLf, " ")
-        lsBuf = Replace(lsBuf, Chr$(13), " ")
-        lsBuf = Replace(lsBuf, Chr$(10), " ")
+        lsBuf = Replace(lsBuf, Chr(13), " ")
+        lsBuf = Replace(lsBuf, Chr(10), " ")
         TrimCRLF = lsBuf
         Exit Function
 ErrorHandler:

@@ -358,7 +358,7 @@ Public Class RMDB
             Return False
         End If
 
-        psParamValue = pRST(0)
+        psParamValue = pRST.Item(0)
         ' An empty stored value counts as not found, so Param returns its default value instead.
         If psParamValue = "" Then Return False
 
@@ -449,7 +449,7 @@ Public Class RMDB
         Dim pRST As RMRST = Execute(msGetNewRNo)
         ' Returns 0 when the query yields no row.
         If pRST.EOF Then Return 0
-        Return ValFS(pRST(0))
+        Return ValFS(pRST.Item(0))
     End Function
     Public Function DataExists(ByVal psTableName As String, ByVal psKey As String, ByVal psValue As String) As Boolean
         psTableName = Trim(psTableName)
