@@ -1,0 +1,84 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Servers
+Imports ServTest
+Imports Xunit
+
+' The program's windows share one display, so no two tests run at once.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' The command server and printer stand-ins on 127.0.0.1, for the span of a test.
+Friend Class StandIns
+    Implements IDisposable
+
+    Private ReadOnly mServer As CommandServer
+    Private ReadOnly mPrinter As Printer
+
+    Public Sub New(Optional ByVal Server As Boolean = True, Optional ByVal PrinterOffline As Boolean = False)
+        If Server Then
+            mServer = New CommandServer(3300)
+            mServer.Start()
+        End If
+        mPrinter = New Printer(PrinterOffline)
+        mPrinter.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If mServer IsNot Nothing Then mServer.Stop()
+        mPrinter.Stop()
+    End Sub
+End Class
+
+' Each test starts as the program does on a machine with its INI and no command file.
+Public MustInherit Class ProgramTest
+    Protected Shared ReadOnly IniFile As String = Path.Combine(Application.StartupPath, "ServTest.INI")
+    Protected Shared ReadOnly CommandFile As String = Path.Combine(Application.StartupPath, "Commad.txt")
+    Protected Shared ReadOnly OtherFile As String = Path.Combine(Application.StartupPath, "other.txt")
+
+    Protected Sub New()
+        File.WriteAllText(IniFile, "[PARAM]" & vbCrLf & "HostIP=127.0.0.1" & vbCrLf & "Port=3300" & vbCrLf)
+        File.Delete(CommandFile)
+    End Sub
+
+    Protected Shared Function OpenMain() As fmMain
+        Dim form As New fmMain
+        form.Show()
+        Return form
+    End Function
+
+    ' Clicks a button and returns the text of every message box it shows, closing each.
+    Protected Shared Function Click(ByVal Button As Button) As String()
+        Dim messages As New List(Of String)
+        Using closer As New Timer With {.Interval = 50}
+            AddHandler closer.Tick, Sub()
+                                        For Each box As frmMsg In Application.OpenForms.OfType(Of frmMsg)().ToList()
+                                            If box.Visible Then
+                                                messages.Add(box.txtMsg.Text)
+                                                box.Hide()
+                                            End If
+                                        Next
+                                    End Sub
+            closer.Start()
+            Button.PerformClick()
+        End Using
+        Return messages.ToArray()
+    End Function
+
+    Protected Shared Function Cells(ByVal Form As fmMain, ByVal Row As Integer) As String()
+        Return Enumerable.Range(0, Form.fgCommand.Cols).Select(Function(c) CStr(Form.fgCommand(Row, c))).ToArray()
+    End Function
+
+    ' The Flag column of the command rows.
+    Protected Shared Function Flags(ByVal Form As fmMain) As String()
+        Return Enumerable.Range(1, Form.fgCommand.Rows - 1).Select(Function(r) CStr(Form.fgCommand(r, 1))).ToArray()
+    End Function
+
+    ' The replies in the result box, one a line that starts with the request's APID.
+    Protected Shared Function Replies(ByVal Form As fmMain) As String()
+        Return Form.txtResult.Lines.Where(Function(l) l.StartsWith("BK35")).ToArray()
+    End Function
+
+    Protected Shared Sub WriteCommands(ByVal ParamArray Commands() As String)
+        File.WriteAllLines(CommandFile, {",Flag, 指令"}.Concat(Commands.Select(Function(c, i) (i + 1) & ",," & c)))
+    End Sub
+End Class
