@@ -215,10 +215,13 @@ Namespace C1.Win.C1FlexGrid
             MoveTo(Row1, Col1)
             View.ClearSelection()
             For r As Integer = Math.Min(Row1, Row2) To Math.Max(Row1, Row2)
-                If View.SelectionMode = DataGridViewSelectionMode.FullRowSelect Then View.Rows(r).Selected = True : Continue For
-                For c As Integer = Math.Min(Col1, Col2) To Math.Max(Col1, Col2)
-                    View(c, r).Selected = True
-                Next
+                If View.SelectionMode = DataGridViewSelectionMode.FullRowSelect Then
+                    View.Rows(r).Selected = True
+                Else
+                    For c As Integer = Math.Min(Col1, Col2) To Math.Max(Col1, Col2)
+                        View(c, r).Selected = True
+                    Next
+                End If
             Next
         End Sub
 
@@ -311,7 +314,7 @@ Namespace C1.Win.C1FlexGrid
         End Sub
 
         ' Brings the view to the matrix's size and draws the fixed cells like headers.
-        Private Sub Fit()
+        Friend Sub Fit()
             If View.ColumnCount > 0 Then View.RowCount = mRows
             For Each column As DataGridViewColumn In View.Columns
                 column.SortMode = DataGridViewColumnSortMode.NotSortable
@@ -421,7 +424,7 @@ Namespace C1.Win.C1FlexGrid
 
         Public Sub Remove(ByVal Index As Integer)
             mGrid.View.Columns.RemoveAt(Index)
-            mGrid.Rows = mGrid.Rows   ' fits the view again
+            mGrid.Fit()
         End Sub
     End Class
 

@@ -41,7 +41,7 @@ Public Class CommandServer
 
     Public Function Answer(ByVal Request As String) As String
         Dim header As String = Left(Request, 10)
-        If Request.Length < 12 Then Return header & "99" & "000000" & "request too short"
+        If Request.Length < 12 Then Return Failed(header, "request too short")
         Dim payload As String = Request.Substring(12)
         Try
             SyncLock mDB
@@ -56,10 +56,14 @@ Public Class CommandServer
                         End Using
                 End Select
             End SyncLock
-            Return header & "99" & "000000" & "unknown command " & Request.Substring(4, 6)
+            Return Failed(header, "unknown command " & Request.Substring(4, 6))
         Catch ex As SqliteException
-            Return header & "99" & "000000" & ex.Message
+            Return Failed(header, ex.Message)
         End Try
+    End Function
+
+    Private Shared Function Failed(ByVal Header As String, ByVal Reason As String) As String
+        Return Header & "99" & "000000" & Reason
     End Function
 
     ' Field names, then DBType_ with a letter a field (N numeric, D date, C otherwise), then
