@@ -204,6 +204,7 @@ L1:
 
         If cmdOK.Visible = False Then
             ' When there is no OK button, clicking the text dismisses the message.
+            Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
             Me.Hide()
         End If
     End Sub

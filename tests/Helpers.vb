@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports Servers
 Imports ServTest
@@ -29,7 +30,8 @@ Friend Class StandIns
     End Sub
 End Class
 
-' Each test starts as the program does on a machine with its INI and no command file.
+' Each test starts as the program does on a machine with its INI and no command file, before its
+' first message box.
 Public MustInherit Class ProgramTest
     Protected Shared ReadOnly IniFile As String = Path.Combine(Application.StartupPath, "ServTest.INI")
     Protected Shared ReadOnly CommandFile As String = Path.Combine(Application.StartupPath, "Commad.txt")
@@ -38,6 +40,7 @@ Public MustInherit Class ProgramTest
     Protected Sub New()
         File.WriteAllText(IniFile, "[PARAM]" & vbCrLf & "HostIP=127.0.0.1" & vbCrLf & "Port=3300" & vbCrLf)
         File.Delete(CommandFile)
+        ServTest.My.MyProject.Forms.frmMsg = Nothing
     End Sub
 
     Protected Shared Function OpenMain() As fmMain
@@ -46,7 +49,8 @@ Public MustInherit Class ProgramTest
         Return form
     End Function
 
-    ' Clicks a button and returns the text of every message box it shows, closing each.
+    ' Clicks a button and returns the text of every message box it shows, each closed by a click
+    ' on its text, as a user dismisses it.
     Protected Shared Function Click(ByVal Button As Button) As String()
         Dim messages As New List(Of String)
         Using closer As New Timer With {.Interval = 50}
@@ -54,7 +58,7 @@ Public MustInherit Class ProgramTest
                                         For Each box As frmMsg In Application.OpenForms.OfType(Of frmMsg)().ToList()
                                             If box.Visible Then
                                                 messages.Add(box.txtMsg.Text)
-                                                box.Hide()
+                                                GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(box.txtMsg, {EventArgs.Empty})
                                             End If
                                         Next
                                     End Sub

@@ -35,6 +35,7 @@ Public Class JobTests
             form.fgCommand(2, 1) = "X"
             form.fgCommand(3, 2) = "BK35SELECT00select count(*) from menutype"
             Assert.Equal({" 存檔完成"}, Click(form.cmdSaveFile))
+            Assert.True(form.Enabled)
             Assert.Equal("", form.fgCommand(2, 1))
         End Using
         Assert.Equal({",Flag, 指令", "1,,BK35TCPCNT001111", "2,,BK35SELECT00select * from xxParam", "3,,BK35SELECT00select count(*) from menutype"},
