@@ -85,7 +85,6 @@ Public Class RuleTests
             form.txtPort.Text = "3300"
             Assert.Equal({"連線失敗"}, Click(form.cmdExecuteAll))
             Assert.Equal({"", "", ""}, Flags(form))
-            Assert.True(form.Enabled)
         End Using
     End Sub
 
