@@ -33,6 +33,7 @@ Public Class FitsConnection
         If (psConnectionString <> "") Then
             msCntStr = psConnectionString
         End If
+        Call Close()
         mCnt = New Connection
         '--- 連到資料庫 ----------------------------------------------------------
         mCnt.ConnectionString = msCntStr
@@ -46,7 +47,7 @@ Public Class FitsConnection
             mCnt = Nothing
             Return False
         End Try
-        msCntStr = psConnectionString
+        If (psConnectionString <> "") Then msCntStr = psConnectionString
         Call SetDBType(msCntStr)
         Return True
     End Function
@@ -192,6 +193,7 @@ Public Class FitsConnection
         vsDate = psDate.Trim
         vsDate = Replace(vsDate, "/", "-")
         If (Not IsDate(vsDate)) Then Return "null"
+        If (mType = DBType.Oracle) Then Return msQuotChar & "('" & Format(CDate(vsDate), "yyyy-MM-dd HH:mm:ss") & "','yyyy-mm-dd hh24:mi:ss')"
         Return msQuotChar & vsDate & msQuotChar
     End Function
 
@@ -363,8 +365,8 @@ L1:
             Dim viRNo As Integer
             ' 取 RNO ----
             vSQL = "select rno from xxcode "
-            vSQL = vSQL & " where upper(codetype) = " & QuotStr(psCodeType, False)
-            vSQL = vSQL & "      and upper(code) = " & QuotStr(psCode, False)
+            vSQL = vSQL & " where upper(codetype) = " & QuotStr(psCodeType.ToUpper, False)
+            vSQL = vSQL & "      and upper(code) = " & QuotStr(psCode.ToUpper, False)
             vRS = mCnt.Execute(vSQL)
             If (vRS.EOF) Then
                 ' insert ----
@@ -475,6 +477,7 @@ L1:
             Call WriteLog(psSQL)
             Return False
         End Try
+        If (vRS Is Nothing) Then Return False
         Return vRS.WriteToFile(psFileName, pEncoding, "", False, True, ",")
     End Function
 
@@ -582,6 +585,8 @@ L1:
                 psNoStr = vRS.Fields("pnonextstr").Value & ""
             Case DBType.MSSQL
                 If (Not getNoNext(psNoCode, psNoBy, psNoStr, piNoNext)) Then Return False
+            Case Else
+                Return False
         End Select
         Return True
     End Function
@@ -620,7 +625,7 @@ L1:
 
 L0:
         Call ErrorProc("getNoSQ3")
-        Resume Next
+        Exit Function
     End Function
     Private Function getNoMDB(ByVal psNoCode As String, ByVal psNoBy As String, ByRef piNoNext As Long, _
                              Optional ByRef psNoStr As String = "" _
@@ -653,6 +658,8 @@ L0:
         Try
             vRS.Update()
         Catch ex As Exception
+            vRS.CancelUpdate()
+            vRS.Close()
             getNoMDB = False
             Exit Function
         End Try
@@ -661,6 +668,7 @@ L0:
         Else
             psNoStr = psNoBy & Format(piNoNext, "-000")
         End If
+        vRS.Close()
         getNoMDB = True
     End Function
 

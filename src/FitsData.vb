@@ -210,6 +210,7 @@ L1:
             ' Appending "" turns a DBNull into "", and Val("") gives 0.
             sTemp = pRS.Fields(0).Value & ""
             RNo = Val(sTemp)
+            pRS.Close()
         Catch ex As Exception
             WriteErr(ex)
             RNo = -1
@@ -619,6 +620,7 @@ L1:
             sSql = "select * from " & _tableName & "  where 1 <> 1 "
             pRecordset = pCnt.Execute(sSql)
             GetSchema(pRecordset)
+            pRecordset.Close()
         Catch ex As Exception
         End Try
     End Sub

@@ -42,8 +42,10 @@ Public Class FitsGrid
             Return _Grid
         End Get
         Set(ByVal Value As C1FlexGridClassic)
-            ' The Click handler added by MultiSelectMode stays on the previous grid.
+            ' The Click handler added by MultiSelectMode moves to the new grid.
+            RemoveHandler _Grid.Click, AddressOf Grid_Click
             _Grid = Value
+            If mMutliSelectMode Then AddHandler _Grid.Click, AddressOf Grid_Click
         End Set
     End Property
     Public Property Cols() As Integer
@@ -339,7 +341,7 @@ Public Class FitsGrid
     Public Function GetRowString(ByVal piRow As Integer) As String
         If piRow < 0 OrElse piRow > _Grid.Rows - 1 Then Return ""
 
-        Return _Grid.Cell(CellPropertySettings.flexcpText, piRow, 0, piRow, _Grid.Cols - 1)
+        Return CType(_Grid, C1FlexGridBase).GetCellRange(piRow, 0, piRow, _Grid.Cols - 1).Clip
     End Function
     Public Sub AddRow(ByVal psRowString As String)
         CType(_Grid, C1FlexGridBase).AddItem(psRowString)
@@ -966,7 +968,7 @@ Public Class FitsGrid
     Private Sub Grid_Click(sender As Object, e As EventArgs)
         Dim i As Int32, s As String
         i = CType(_Grid, C1FlexGridBase).Row
-        If i < _Grid.FixedCols OrElse i > LastRow Then Exit Sub
+        If i < _Grid.FixedRows OrElse i > LastRow Then Exit Sub
 
         ' A second click on a selected row deselects it and clears the current row. The row goes
         ' back to the grid's BackColor, not to any color it had before it was selected.

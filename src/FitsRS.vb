@@ -317,12 +317,14 @@ Public Class FitsRS
          Loop
       Catch ex As Exception
          ErrorProc("FitsRS.WriteToFile")
+         If Not sw Is Nothing Then sw.Close()
+         Return False
       End Try
       If Not sw Is Nothing Then
          sw.Close()
       End If
-      ' Only a null record set or a failed delete returns False; errors while writing go to
-      ' ErrorProc and True is still returned.
+      ' A null record set, a failed delete or an error while writing returns False; the write
+      ' error also goes to ErrorProc.
       Return True
    End Function
 End Class

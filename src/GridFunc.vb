@@ -185,6 +185,7 @@ ErrProc:
 
 ExitProc:
         On Error Resume Next
+        loRS.Close()
 
         Exit Sub
 ErrProc:

@@ -56,7 +56,7 @@ Public Class ParamList
         For i = 0 To paOrinParam.Count - 1
             lcOrinParam = paOrinParam(i)
             '取得參數項目
-            paParamItem = lcOrinParam.Split(New Char() {"="c})
+            paParamItem = lcOrinParam.Split(New Char() {"="c}, 2)
             '參數名稱
             lcParamName = Trim(paParamItem(0))
             '參數內容

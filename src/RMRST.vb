@@ -345,14 +345,15 @@ Public Class RMRST
             End While
         Catch ex As Exception
             ErrorProc("RMRST.WriteToFile")
+            If Not sw Is Nothing Then sw.Close()
+            Return False
         End Try
 
         If Not sw Is Nothing Then
             sw.Close()
         End If
 
-        ' True is returned even when the Try block caught an error. Only an empty set or a failed
-        ' delete gives False.
+        ' An empty set, a failed delete or an error caught by the Try block gives False.
         Return True
     End Function
 
@@ -386,6 +387,8 @@ Public Class RMRST
         Dim lcKey As String
         Dim poRecord As Record
 
+        ' The map of a previous key field goes, so lookups only match the current one.
+        _dataMap.Clear()
         If _dict.Count = 0 Then Exit Sub
         If _keyField = "" Then Exit Sub
         If Not _dict.ContainsKey(_keyField.ToLower) Then Exit Sub

@@ -145,6 +145,7 @@ ErrorHand:
             End If
         Catch ex As Exception
             WriteErr(ex, "ADODB.getCodeDscp")
+            Return False
 
         End Try
         If rst.EOF Then Return False
@@ -232,6 +233,8 @@ ErrorHand:
         Try
             rst.Update()
         Catch ex As Exception
+            rst.CancelUpdate()
+            rst.Close()
             Return False
         End Try
         If piNoNext > 999 Then
@@ -343,6 +346,7 @@ ErrorHand:
             End If
         Catch ex As Exception
             WriteErr(ex, "bmADODB.GetParamValue")
+            Return False
         End Try
         If rst.EOF Then
             psParamValue = ""
@@ -554,6 +558,8 @@ ErrorHand:
 
         Catch ex As Exception
             WriteErr(ex, "WriteToText", bmBase._T("寫入檔案錯誤", "") & ":" & psFile)
+            tStr.Close()
+            Return False
         End Try
         tStr.Close()
 
@@ -620,6 +626,8 @@ ErrorHand:
             tStr.Close()
         Catch ex As Exception
             WriteErr(ex, "WriteToCSV", bmBase._T("寫入檔案錯誤", "") & ":" & psFileName)
+            tStr.Close()
+            Return False
         End Try
         Return True
     End Function
@@ -822,7 +830,7 @@ ErrorHand:
 
         WriteLog("APID:" & gAPID & ", CntStr=>" & HidePwd(gCntStr))
         If ConnectADO(gCntStr, gCnt, 10) = False Then
-            psMsg = bmBase._T("連線失敗!", "") & vbCrLf & gDS & vbCrLf
+            psMsg = bmBase._T("連線失敗!", "") & vbCrLf & HidePwd(gDS) & vbCrLf
             MsgBox(psMsg)
             End
         Else
@@ -1160,7 +1168,7 @@ ErrorHand:
                     For i = 0 To UBound(vValArr)
                         If Len(vValArr(i)) < 1 Then vValArr(i) = "NULL"
                         If Left(vValArr(i), 1) = "#" Then vValArr(i) = Replace(vValArr(i), "#", "'")
-                        If gDBDscp = 4 Then
+                        If gDBDscp = "SQLITE" Then
                             If Len(vValArr(i)) = 12 Or Len(vValArr(i)) = 21 Then
                                 If IsDate(UnQuot(vValArr(i))) Then
                                     vValArr(i) = Replace(vValArr(i), "/", "-")

@@ -61,6 +61,7 @@ Partial Module bmBase
             End Select
 
             lsProcMsg = lsProcMsg & lsPrinter & " [" & lsPort & "] " & lsResult
+            lobjRegKey.Close()
         Next
         psProcMsg = lsProcMsg
 
@@ -73,6 +74,7 @@ Partial Module bmBase
         End If
 EndLine:
         On Error Resume Next
+        lobjParent.Close()
         Exit Function
 ErrHand:
         ErrorSave("CheckAllPrinters", "")
@@ -723,7 +725,7 @@ ErrHand:
             li_cnt1 = li_cnt1 + 1
         Loop
 
-        ls_DelimiterInReturn = Chr(li_cnt1)
+        ls_DelimiterInReturn = Chr(li_cnt1 - 1)
         li_cnt1 = li_cnt1 + 1
         lb_AllCharSplit = False
 
@@ -812,6 +814,8 @@ ErrHand:
 
 EndLine:
         On Error Resume Next
+        lofsUTF8.Close()
+        lofsAnsi.Close()
         ConvUTF8Html = lbResult
         Exit Function
 
@@ -873,6 +877,8 @@ ErrHand:
         SendFTP = True
 EndLine:
         On Error Resume Next
+        InternetCloseHandle(llConnHan)
+        InternetCloseHandle(llInetHan)
 
         If lsMsg <> "" Then psErrMsg = lsMsg
 

@@ -125,6 +125,8 @@ PROC_ERR:
                 ErrorSave("PortOpen", "")
                 Return False
             Finally
+                ' A port opened but not handed back is closed, so it is free for the next open.
+                If piPtr = IntPtr.Zero AndAlso fd.ToInt32() <> INVALID_HANDLE_VALUE Then PortClose(fd)
             End Try
 
         Else
@@ -173,6 +175,8 @@ PROC_ERR:
                 ErrorSave("PortOpen", "")
                 Return False
             Finally
+                ' A port opened but not handed back is closed, so it is free for the next open.
+                If piPtr = IntPtr.Zero AndAlso fd.ToInt32() <> INVALID_HANDLE_VALUE Then PortClose(fd)
             End Try
         End If
 
@@ -283,7 +287,7 @@ On Error GoTo PROC_ERR
                                       bufSize, _
                                NumberOfBytesRead, _
                                                0)
-        piReadLen = OutBuf.Length
+        piReadLen = NumberOfBytesRead
         ' The whole buffer is decoded, so positions past NumberOfBytesRead come out as NUL
         ' characters.
         psReadText = System.Text.Encoding.Default.GetString(OutBuf)
@@ -349,12 +353,14 @@ PROC_ERR:
     Public Function LoadImageFromFile(ByVal psFileName As String) As Image
 On Error GoTo PROC_ERR
         Dim myStream As New System.IO.FileStream(psFileName, IO.FileMode.Open, IO.FileAccess.Read)
-        Dim myImage = Image.FromStream(myStream)
+        ' A copy is returned, as an image read from a stream needs that stream for its whole life.
+        Dim myImage = New Bitmap(Image.FromStream(myStream))
         myStream.Close()
         Return myImage
 PROC_EXIT:
         Exit Function
 PROC_ERR:
+        If myStream IsNot Nothing Then myStream.Close()
         ErrorProc("LoadImageFromFile")
     End Function
 

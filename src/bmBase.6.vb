@@ -91,7 +91,7 @@ Partial Module bmBase
 
 
         For i = 0 To pByteArray.Length - 1
-            If i = piLineLen Then
+            If piLineLen > 0 AndAlso i > 0 AndAlso i Mod piLineLen = 0 Then
                 lName = lName + vbCrLf
             End If
 
@@ -182,7 +182,7 @@ Partial Module bmBase
         Dim lStream As System.IO.StreamWriter
 
         lsTemp = "[" & psProcedureName & "]" & Err.Source & "/" & Err.Erl & vbCrLf
-        lsTemp = "Err No: " & Err.Number & " => " & Err.Description
+        lsTemp = lsTemp & "Err No: " & Err.Number & " => " & Err.Description
 
         MsgBox(lsTemp, MsgBoxStyle.Critical, psProcedureName)
 
@@ -526,7 +526,8 @@ L1:
             End If
         Next i
 
-        If j Mod 10 <> 0 Then Return False
+        ' A seventh digit 7 gives 28, whose digits may count as 0 (skipped above) or as 1.
+        If j Mod 10 <> 0 AndAlso Not (Mid(psBNo, 7, 1) = "7" AndAlso (j + 1) Mod 10 = 0) Then Return False
 
         Return True
 

@@ -176,7 +176,7 @@ L0:
         Exit Sub
 L1:
         Call ErrorProc("LockForm")
-        Resume
+        Resume L0
     End Sub
 
     Public Sub UnlockForm(ByRef container As Control)
@@ -206,7 +206,7 @@ L0:
         Exit Sub
 L1:
         Call ErrorProc("UnlockForm")
-        Resume
+        Resume L0
     End Sub
 
 
@@ -315,6 +315,7 @@ Public Class RoundButton
         ' The clip region is rebuilt from the current size on every paint. SizeChanged forces a
         ' repaint so the ellipse follows a resize.
         Me.Region = New Region(grPath)
+        grPath.Dispose()
     End Sub
 End Class
 
@@ -342,6 +343,7 @@ Public Class FitsCollection(Of T)
         Set(value As T)
             psKey = psKey.ToLower()
             If _dict.ContainsKey(psKey) Then
+                _list(_list.IndexOf(_dict(psKey))) = value
                 _dict(psKey) = value
             Else
                 AddItem(psKey, value)

@@ -266,8 +266,8 @@ ErrorHandler:
             Exit Function
         End If
         lsFTPIP = "203.0.113.10"
-        lsFTPUser = "FTP_USER"
-        lsFTPPwd = "FTP_PASSWORD"
+        lsFTPUser = getIni("FTPUser")
+        lsFTPPwd = getIni("FTPPwd")
 
         lhConnection = InternetConnect(lhSession, lsFTPIP, INTERNET_DEFAULT_FTP_PORT, lsFTPUser, lsFTPPwd, 1, 0, 0)
         If lhConnection <= 0 Then
@@ -282,6 +282,7 @@ ErrorHandler:
                 lsMsg = _T("無法登入FTP:", gLangNo) & lsFTPIP & ", " & _T("使用FTP2:", gLangNo) & lsFTPIP2
                 MsgBox(lsMsg)
                 WriteLog(lsMsg)
+                lsFTPIP = lsFTPIP2
             End If
         End If
 
@@ -316,10 +317,13 @@ ErrorHandler:
         End If
         UpdateAP7 = True
 NextStep:
+        On Error Resume Next
+        InternetCloseHandle(lhConnection)
+        InternetCloseHandle(lhSession)
         Exit Function
 ErrorHandler:
         ErrorProc("UpdateAP7")
-        Resume Next
+        Resume NextStep
     End Function
     Public Function EP_Put(ByVal psPrinter As String, ByVal piPtr As IntPtr, ByVal psText As String) As Boolean
         On Error GoTo ErrorHandler
@@ -353,7 +357,8 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         ErrorSave("EP_Put")
-        Resume Next
+        If TC IsNot Nothing Then TC.Close()
+        Exit Function
     End Function
     Public Function EP_Put(ByVal psPrinter As String, ByVal piPtr As IntPtr, ByVal pArray() As Byte) As Boolean
         On Error GoTo ErrorHandler
@@ -385,7 +390,8 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         ErrorSave("EP_Put(Byte)")
-        Resume Next
+        If TC IsNot Nothing Then TC.Close()
+        Exit Function
     End Function
     Public Function EP_Open(ByVal psPrinter As String, ByRef piPtr As IntPtr, Optional ByVal piBaudRate As Integer = 9600, Optional ByVal piParity As Integer = NOPARITY) As Boolean
         On Error GoTo ErrorHandler

@@ -146,11 +146,11 @@ ErrorHandler:
         Const ETX As Byte = 3
 
         If psUTF8MODE = "Y" Then
-            ' UTF-8 mode converts from the ANSI code page, so characters that code page cannot
-            ' hold are replaced before the conversion.
-            lbyDataToSend = System.Text.Encoding.Convert(System.Text.Encoding.Default,
+            ' UTF-8 mode converts from the UTF-16 text itself, so every character reaches the
+            ' server.
+            lbyDataToSend = System.Text.Encoding.Convert(System.Text.Encoding.Unicode,
                                                       System.Text.Encoding.UTF8,
-                                                      System.Text.Encoding.Default.GetBytes(psCommand))
+                                                      System.Text.Encoding.Unicode.GetBytes(psCommand))
         Else
             lbyDataToSend = System.Text.Encoding.Convert(System.Text.Encoding.Default,
                                                       System.Text.Encoding.Default,
@@ -180,11 +180,11 @@ ErrorHandler:
             ' an error and the function returns False.
             liNumBytesRead = pSR.Read(laBuf, 0, laBuf.Length)
 
-            ' A zero-byte read means the peer closed the stream. The loop then ends and the
-            ' function still returns True, with psReceive left as the caller passed it.
+            ' A zero-byte read means the peer closed the stream before the ETX. The function then
+            ' returns False, with psReceive left as the caller passed it.
             If liNumBytesRead <= 0 Then
                 lsExpName = "02.i<=0"
-                Exit Do
+                Return False
             End If
 
             lsExpName = "03"
@@ -199,10 +199,10 @@ ErrorHandler:
                 lsExpName = "04A"
 
                 If liCopyedLen = 0 Then
-                    ReDim lbyDataReceive(liETXIndex)
+                    ReDim lbyDataReceive(liETXIndex - 1)
                     System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, 0, liETXIndex)
                 Else
-                    ReDim Preserve lbyDataReceive(liCopyedLen + liETXIndex)
+                    ReDim Preserve lbyDataReceive(liCopyedLen + liETXIndex - 1)
                     System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, liCopyedLen, liETXIndex)
                 End If
 
@@ -328,8 +328,9 @@ ErrorHandler:
                     sKeyValue = lsCurDir1 & "," & lsCurDir2 & "," & lsCurDir3 & "," & objKeySub2.GetValue(lsCurDir3)
                     lFileWriter.WriteLine(sKeyValue)
                 Next
+                objKeySub2.Close()
             Next
-
+            objKeySub1.Close()
         Next
 
 
@@ -337,6 +338,7 @@ ErrorHandler:
 
 0:      On Error Resume Next
         lFileWriter.Close()
+        objKeySub.Close()
         Return lbStatus
         Exit Function
 ErrorHandler:
@@ -496,6 +498,7 @@ ErrorHandler:
 
         If Not StartPagePrinter(lhPrinter) Then
             EndDocPrinter(lhPrinter)
+            ClosePrinter(lhPrinter)
             GoTo 1
         End If
 
@@ -702,7 +705,7 @@ ErrorHandler:
 
         p = New System.Diagnostics.Process
         p.StartInfo.FileName = lsProg
-        If Instr(psCmd, "\") > 0 Then p.StartInfo.WorkingDirectory = GetPath(psCmd)
+        If Instr(lsProg, "\") > 0 Then p.StartInfo.WorkingDirectory = GetPath(lsProg)
         p.StartInfo.Arguments = ls
 
         ' 1 is normal, 2 maximized, and anything else minimized with no window.
@@ -746,7 +749,7 @@ ErrorHandler:
 
         p = New System.Diagnostics.Process
         p.StartInfo.FileName = lsProg
-        If InStr(psCmd, "\") > 0 Then p.StartInfo.WorkingDirectory = GetPath(psCmd)
+        If InStr(lsProg, "\") > 0 Then p.StartInfo.WorkingDirectory = GetPath(lsProg)
         p.StartInfo.Arguments = ls
 
         ' Only 1 shows a normal window; any other value hides it.
@@ -929,10 +932,15 @@ ErrorHandler:
         End If
 
         liChkLen = piLen
-        ' A byte above &H7F at the cut point is taken as the first half of a double-byte
-        ' character, so the cut moves one byte earlier. For example, piLen 10 with such a byte at
-        ' index 9 gives a 9-byte first line.
-        If laBuf(piLen - 1) > &H7F Then liChkLen = liChkLen - 1
+        ' Whole characters are counted from the start, a byte above &H7F opening a double-byte
+        ' one. When the last byte before the cut opens such a character, the cut moves one byte
+        ' earlier. For example, piLen 10 with a character opening at index 9 gives a 9-byte first
+        ' line.
+        Dim liChar As Integer = 0
+        Do While liChar < piLen - 1
+            If laBuf(liChar) > &H7F Then liChar = liChar + 2 Else liChar = liChar + 1
+        Loop
+        If liChar = piLen - 1 AndAlso laBuf(piLen - 1) > &H7F Then liChkLen = liChkLen - 1
 
         lsLine2Len = liLen - liChkLen
 

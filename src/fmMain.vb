@@ -231,10 +231,10 @@ L1:
         Dim vChr9 As String = Chr(3)
 
         Dim data() As Byte
-        ' Both branches start from system-default bytes. The non-UTF8 branch converts Default to
-        ' Default, so the bytes go out as they are.
+        ' UTF-8 mode converts the UTF-16 text itself, so every character reaches the server. The
+        ' non-UTF8 branch converts Default to Default, so the bytes go out as they are.
         If chkUTF8Mode.Checked Then
-            data = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.UTF8, System.Text.Encoding.Default.GetBytes(psCommand))
+            data = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.UTF8, System.Text.Encoding.Unicode.GetBytes(psCommand))
         Else
             data = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Default, System.Text.Encoding.Default.GetBytes(psCommand))
         End If
@@ -375,6 +375,8 @@ L1:
             Return False
         End If
         stream = socket.GetStream()
+        ' A reply that does not end within vTimeOut seconds ends the read, and the row is marked X.
+        socket.ReceiveTimeout = vTimeOut * 1000
 
         Return True
     End Function

@@ -44,6 +44,8 @@ L1:
             Me.Text = psTitle
         End If
         cmdOK.Visible = True
+        ' A timer left running by a timed message must not hide this one.
+        Timer1.Enabled = False
 
         If psOKButtonText = "" Then
             cmdOK.Text = _T("確定", "")
@@ -87,6 +89,7 @@ L1:
 
         '設定功能按鈕
         cmdOK.Visible = pbReturn
+        Timer1.Enabled = False
 
         '執行
         If Me.ShowDialog = System.Windows.Forms.DialogResult.OK Then
@@ -167,6 +170,7 @@ L1:
         Else
             cmdOK.Visible = False
         End If
+        Timer1.Enabled = False
 
         '執行
         If Me.ShowDialog = System.Windows.Forms.DialogResult.OK Then

@@ -5,6 +5,8 @@ Public Class RMDB
     Private _param As ParamList
 
     Private Const ENDCHAR As Byte = &H3
+    ' Seconds a reply may pause before the read gives up.
+    Private Const REPLYTIMEOUT As Integer = 30
 
     Public Property SQL As String = ""
     Private msQuotChar As String = ""
@@ -118,10 +120,10 @@ Public Class RMDB
         DoEvents()
         Dim bcommand As Byte() = Nothing
         If _UTF8Mode = True Then
-            ' Text is first turned into ANSI bytes, so in UTF-8 mode only characters the ANSI code
-            ' page can hold reach the server unchanged. The non-UTF-8 branch converts Default to
-            ' Default, which leaves the bytes as they are.
-            bcommand = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.UTF8, System.Text.Encoding.Default.GetBytes(pCommand.Text))
+            ' In UTF-8 mode the UTF-16 text itself is converted, so every character reaches the
+            ' server. The non-UTF-8 branch converts Default to Default, which leaves the bytes as
+            ' they are.
+            bcommand = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.UTF8, System.Text.Encoding.Unicode.GetBytes(pCommand.Text))
         Else
             bcommand = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Default, System.Text.Encoding.Default.GetBytes(pCommand.Text))
         End If
@@ -130,8 +132,15 @@ Public Class RMDB
         bSendData = New Byte(bcommand.Length) {}
         System.Buffer.BlockCopy(bcommand, 0, bSendData, 0, bcommand.Length)
         bSendData(bcommand.Length) = ENDCHAR
-        Dim nChannel As NetworkStream = oTcpClient.GetStream()
-        nChannel.Write(bSendData, 0, bSendData.Length)
+        Dim nChannel As NetworkStream
+        Try
+            nChannel = oTcpClient.GetStream()
+            nChannel.Write(bSendData, 0, bSendData.Length)
+        Catch ex As Exception
+            oTcpClient.Close()
+            msErrorMessage = ex.Message
+            Return False
+        End Try
         baMsg = New Byte() {}
         Dim iBadReads As Integer = 0
         Dim iTotalRcved As Integer = 0
@@ -173,6 +182,10 @@ Public Class RMDB
                     End If
                     iTotalRcved = iTotalRcved + i
                     WriteLog(":Read Bytes:" & iTotalRcved, gLOGFile)
+                ElseIf Not oTcpClient.Client.Poll(REPLYTIMEOUT * 1000000, SelectMode.SelectRead) OrElse oTcpClient.Available = 0 Then
+                    ' Nothing came within REPLYTIMEOUT, or the server closed the connection: the
+                    ' reply never ends, so reading stops.
+                    Exit While
                 End If
             Catch ex As Exception
                 WriteErr(ex, "DoLoop=>Client Data Error.", gERRFile)

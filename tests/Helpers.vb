@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Servers
@@ -52,18 +54,27 @@ Public MustInherit Class ProgramTest
     ' Clicks a button and returns the text of every message box it shows, each closed by a click
     ' on its text, as a user dismisses it.
     Protected Shared Function Click(ByVal Button As Button) As String()
+        Return Dismissing(AddressOf Button.PerformClick)
+    End Function
+
+    ' Runs an action and returns the text of every message it shows: a frmMsg closed by a click on
+    ' its text, and the caption of a plain message box (as ErrorProc shows), closed.
+    Protected Shared Function Dismissing(ByVal Action As Action) As String()
         Dim messages As New List(Of String)
         Using closer As New Timer With {.Interval = 50}
             AddHandler closer.Tick, Sub()
-                                        For Each box As frmMsg In Application.OpenForms.OfType(Of frmMsg)().ToList()
-                                            If box.Visible Then
-                                                messages.Add(box.txtMsg.Text)
-                                                GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(box.txtMsg, {EventArgs.Empty})
+                                        For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                            If TypeOf box Is frmMsg AndAlso box.Visible Then
+                                                messages.Add(CType(box, frmMsg).txtMsg.Text)
+                                                GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(CType(box, frmMsg).txtMsg, {EventArgs.Empty})
+                                            ElseIf box.Modal AndAlso TypeOf box IsNot frmMsg Then
+                                                messages.Add(box.Text)
+                                                box.Close()
                                             End If
                                         Next
                                     End Sub
             closer.Start()
-            Button.PerformClick()
+            Action()
         End Using
         Return messages.ToArray()
     End Function
@@ -81,6 +92,31 @@ Public MustInherit Class ProgramTest
     Protected Shared Function Replies(ByVal Form As fmMain) As String()
         Return Form.txtResult.Lines.Where(Function(l) l.StartsWith("BK35")).ToArray()
     End Function
+
+    ' Serves one connection on 127.0.0.1 with Serve, in the background, until the test stops the
+    ' listener or the connection ends.
+    Protected Shared Function ServeOnce(ByVal Port As Integer, ByVal Serve As Action(Of TcpClient)) As TcpListener
+        Dim listener As New TcpListener(IPAddress.Loopback, Port)
+        listener.Start()
+        Dim server As New Threading.Thread(Sub()
+                                               Try
+                                                   Using client = listener.AcceptTcpClient()
+                                                       Serve(client)
+                                                   End Using
+                                               Catch ex As Exception
+                                               End Try
+                                           End Sub) With {.IsBackground = True}
+        server.Start()
+        Return listener
+    End Function
+
+    ' Reads a command up to its terminating byte 3, or to the end of the connection.
+    Protected Shared Sub ReadCommand(ByVal Client As TcpClient)
+        Dim value As Integer
+        Do
+            value = Client.GetStream().ReadByte()
+        Loop Until value = 3 OrElse value = -1
+    End Sub
 
     Protected Shared Sub WriteCommands(ByVal ParamArray Commands() As String)
         File.WriteAllLines(CommandFile, {",Flag, 指令"}.Concat(Commands.Select(Function(c, i) (i + 1) & ",," & c)))

@@ -46,20 +46,14 @@ Public Class RuleTests
     ' A reply may come in pieces; it ends at the first byte 3, and what follows is not shown.
     <Fact>
     Public Sub RunAll_JoinsReplyReadInPieces()
-        Dim listener As New TcpListener(IPAddress.Loopback, 3300)
-        listener.Start()
-        Dim server As New Thread(Sub()
-                                     Using client = listener.AcceptTcpClient(), stream = client.GetStream()
-                                         Do Until stream.ReadByte() = 3
-                                         Loop
-                                         Dim head = Encoding.UTF8.GetBytes("BK35TCPCNT0"), tail = Encoding.UTF8.GetBytes("0000000first^second" & ChrW(3) & "after")
-                                         stream.Write(head, 0, head.Length)
-                                         Thread.Sleep(300)
-                                         stream.Write(tail, 0, tail.Length)
-                                         stream.ReadByte()
-                                     End Using
-                                 End Sub) With {.IsBackground = True}
-        server.Start()
+        Dim listener = ServeOnce(3300, Sub(client)
+                                           ReadCommand(client)
+                                           Dim head = Encoding.UTF8.GetBytes("BK35TCPCNT0"), tail = Encoding.UTF8.GetBytes("0000000first^second" & ChrW(3) & "after")
+                                           client.GetStream().Write(head, 0, head.Length)
+                                           Thread.Sleep(300)
+                                           client.GetStream().Write(tail, 0, tail.Length)
+                                           client.GetStream().ReadByte()
+                                       End Sub)
         WriteCommands("BK35TCPCNT001111")
         Try
             Using form = OpenMain()
@@ -70,6 +64,53 @@ Public Class RuleTests
         Finally
             listener.Stop()
         End Try
+    End Sub
+
+    ' A server that never ends its reply gives an X once the read times out, not a hung window.
+    <Fact>
+    Public Sub RunAll_MarksXWhenAReplyNeverEnds()
+        Dim done As New ManualResetEvent(False)
+        Dim listener = ServeOnce(3300, Sub(client)
+                                           ReadCommand(client)
+                                           done.WaitOne(40000)
+                                       End Sub)
+        WriteCommands("BK35TCPCNT001111")
+        Try
+            Using form = OpenMain()
+                Dim watch = Diagnostics.Stopwatch.StartNew()
+                Click(form.cmdExecuteAll)
+                Assert.InRange(watch.Elapsed.TotalSeconds, 0, 30)
+                Assert.Equal({"X"}, Flags(form))
+            End Using
+        Finally
+            done.Set()
+            listener.Stop()
+        End Try
+    End Sub
+
+    ' A timed message, whether it times out or is clicked away, leaves no timer behind to hide a
+    ' later question before the user answers it.
+    <Fact>
+    Public Sub TimedMessage_LeavesALaterQuestionOpen()
+        Dim box As New frmMsg
+        Dim answered = Function(Ask As Func(Of Boolean))
+                           Using ok As New Windows.Forms.Timer With {.Interval = 2500}
+                               AddHandler ok.Tick, Sub()
+                                                       ok.Stop()
+                                                       box.cmdOK.PerformClick()
+                                                   End Sub
+                               ok.Start()
+                               Return Ask()
+                           End Using
+                       End Function
+        Assert.True(box.ShowMsg("wait", 1))
+        Assert.True(answered(Function() box.Sure("sure?")))
+        Assert.Equal({"wait"}, Dismissing(Sub() box.ShowMsg("wait", 1)))
+        Assert.True(answered(Function() box.Sure("sure?")))
+        Dismissing(Sub() box.ShowMsg("wait", 1))
+        Assert.True(answered(Function() box.ShowMsg("sure?", "", True)))
+        Dismissing(Sub() box.ShowMsg("wait", 1))
+        Assert.True(answered(Function() box.ShowMsg("sure?", "", "Y")))
     End Sub
 
     ' No connection, no run: an empty host or port is named, and a refused connect reported.

@@ -182,6 +182,9 @@ Namespace ADODB
         Public Sub Update()
             Throw Fail()
         End Sub
+
+        Public Sub CancelUpdate()
+        End Sub
     End Class
 
     Public Class Parameter

@@ -225,6 +225,10 @@ Namespace C1.Win.C1FlexGrid
             Next
         End Sub
 
+        Public Function GetCellRange(ByVal Row1 As Integer, ByVal Col1 As Integer, ByVal Row2 As Integer, ByVal Col2 As Integer) As CellRange
+            Return New CellRange(Me, Row1, Col1, Row2, Col2)
+        End Function
+
         ' Sums the cells of the range that hold a number; other cells count as nothing.
         Public Function Aggregate(ByVal Func As AggregateEnum, ByVal Row1 As Integer, ByVal Col1 As Integer, ByVal Row2 As Integer, ByVal Col2 As Integer) As Double
             Dim total As Double = 0, value As Double
@@ -333,6 +337,34 @@ Namespace C1.Win.C1FlexGrid
             Style.SelectionForeColor = If(Fixed, SystemColors.ControlText, Color.Empty)
         End Sub
     End Class
+
+    ' A block of cells; its Clip is their text, cells joined by tabs and rows by CR.
+    Public Structure CellRange
+        Private ReadOnly mGrid As C1FlexGridBase
+        Private ReadOnly mRow1, mCol1, mRow2, mCol2 As Integer
+
+        Friend Sub New(ByVal Grid As C1FlexGridBase, ByVal Row1 As Integer, ByVal Col1 As Integer, ByVal Row2 As Integer, ByVal Col2 As Integer)
+            mGrid = Grid
+            mRow1 = Row1
+            mCol1 = Col1
+            mRow2 = Row2
+            mCol2 = Col2
+        End Sub
+
+        Public ReadOnly Property Clip As String
+            Get
+                Dim lines As New List(Of String)
+                For r As Integer = mRow1 To mRow2
+                    Dim cells As New List(Of String)
+                    For c As Integer = mCol1 To mCol2
+                        cells.Add(CStr(mGrid(r, c)))
+                    Next
+                    lines.Add(String.Join(ControlChars.Tab, cells))
+                Next
+                Return String.Join(ControlChars.Cr, lines)
+            End Get
+        End Property
+    End Structure
 
     Public Class Column
         Private ReadOnly mGrid As C1FlexGridBase

@@ -106,23 +106,14 @@ Namespace C1.Win.C1FlexGrid.Classic
             End Get
         End Property
 
-        ' The text of a range reads as its cells joined by tabs, rows joined by CR; a colour reads
-        ' from the first cell. Setting applies to every cell of the range.
+        ' Reading a range reads its top-left cell; setting applies to every cell of the range.
         Public Property Cell(ByVal Setting As CellPropertySettings, ByVal Row1 As Integer, ByVal Col1 As Integer, ByVal Row2 As Integer, ByVal Col2 As Integer) As Object
             Get
                 Select Case Setting
                     Case CellPropertySettings.flexcpBackColor : Return View(Col1, Row1).Style.BackColor
                     Case CellPropertySettings.flexcpForeColor : Return View(Col1, Row1).Style.ForeColor
                 End Select
-                Dim lines As New List(Of String)
-                For r As Integer = Row1 To Row2
-                    Dim cells As New List(Of String)
-                    For c As Integer = Col1 To Col2
-                        cells.Add(CStr(Me(r, c)))
-                    Next
-                    lines.Add(String.Join(ControlChars.Tab, cells))
-                Next
-                Return String.Join(ControlChars.Cr, lines)
+                Return Me(Row1, Col1)
             End Get
             Set(ByVal value As Object)
                 For r As Integer = Row1 To Row2
