@@ -64,10 +64,13 @@ Public MustInherit Class ProgramTest
         Using closer As New Timer With {.Interval = 50}
             AddHandler closer.Tick, Sub()
                                         For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                            If TypeOf box Is frmMsg AndAlso box.Visible Then
-                                                messages.Add(CType(box, frmMsg).txtMsg.Text)
-                                                GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(CType(box, frmMsg).txtMsg, {EventArgs.Empty})
-                                            ElseIf box.Modal AndAlso TypeOf box IsNot frmMsg Then
+                                            Dim message = TryCast(box, frmMsg)
+                                            If message IsNot Nothing Then
+                                                If message.Visible Then
+                                                    messages.Add(message.txtMsg.Text)
+                                                    GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(message.txtMsg, {EventArgs.Empty})
+                                                End If
+                                            ElseIf box.Modal Then
                                                 messages.Add(box.Text)
                                                 box.Close()
                                             End If

@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
