@@ -490,7 +490,7 @@ L1:
                              ByRef pvRecCount As Integer, ByRef pvErrCount As Integer, Optional pEncoding As System.Text.Encoding = Nothing) As Boolean
 
         Dim vSR As System.IO.StreamReader = Nothing
-        Dim A, B, vI
+        Dim vFldArr, vValArr, vI
         Dim vFields As String = ""
         Dim vLine As Object
         Dim vValues As String = ""
@@ -503,12 +503,12 @@ L1:
             vSR = New System.IO.StreamReader(psFileName, pEncoding)
             ''' 讀第一行, 為 Field列 -------------------------------------
             vLine = vSR.ReadLine()
-            A = Split(vLine, ",")
-            For vI = 0 To UBound(A)
+            vFldArr = Split(vLine, ",")
+            For vI = 0 To UBound(vFldArr)
                 If (vI = 0) Then
-                    vFields = UnQuot(A(0))
+                    vFields = UnQuot(vFldArr(0))
                 Else
-                    vFields = vFields & "," & UnQuot(A(vI))
+                    vFields = vFields & "," & UnQuot(vFldArr(vI))
                 End If
             Next
 
@@ -517,30 +517,30 @@ L1:
             Do While Not vSR.EndOfStream
                 pvRecCount = pvRecCount + 1
                 vLine = vSR.ReadLine()
-                B = Split(vLine, ",")
-                For vI = 0 To UBound(B)
-                    If (Len(B(vI)) < 1) Then
-                        B(vI) = "NULL"
+                vValArr = Split(vLine, ",")
+                For vI = 0 To UBound(vValArr)
+                    If (Len(vValArr(vI)) < 1) Then
+                        vValArr(vI) = "NULL"
                     End If
-                    If (Left(B(vI), 1) = "#") Then  '--日期 -----------------------
-                        B(vI) = Replace(B(vI), "#", "'")
+                    If (Left(vValArr(vI), 1) = "#") Then  '--日期 -----------------------
+                        vValArr(vI) = Replace(vValArr(vI), "#", "'")
                     End If
 
                     If (mType = DBType.SQLite) Then   '--Sqlite
-                        If (Len(B(vI)) = 12 Or Len(B(vI)) = 21) Then
-                            If (IsDate(UnQuot(B(vI)))) Then B(vI) = Replace(B(vI), "/", "-")
+                        If (Len(vValArr(vI)) = 12 Or Len(vValArr(vI)) = 21) Then
+                            If (IsDate(UnQuot(vValArr(vI)))) Then vValArr(vI) = Replace(vValArr(vI), "/", "-")
                         End If
                     End If
 
                     If (vI = 0) Then
-                        vValues = B(0)
+                        vValues = vValArr(0)
                     Else
-                        vValues = vValues & "," & B(vI)
+                        vValues = vValues & "," & vValArr(vI)
                     End If
                 Next
 
                 vSQL = "INSERT INTO " & psTable & " ( " & vFields & " )  Values ( " & vValues & " ) "
-                If UBound(B) <> UBound(A) Then
+                If UBound(vValArr) <> UBound(vFldArr) Then
                     vMsgRead = _T("行號:", "") & pvRecCount & _T("欄位數不符,", "") & vLine
                     Call WriteLog(vMsgRead)
                     vSQL = "INSERT INTO " & psTable & " ( " & vFields & " ) " & " Values ( " & vLine & " ) "

@@ -54,12 +54,12 @@ Public Class FitsData
     ''' This copies the table name and values into the target. The target keeps its own schema,
     ''' which GetSchema will not reload once filled.
     ''' </summary>
-    Public Sub CopyItem(ByVal pTaget As FitsData)
-        pTaget._tableName = Me._tableName
-        pTaget._data.Clear()
+    Public Sub CopyItem(ByVal pTarget As FitsData)
+        pTarget._tableName = Me._tableName
+        pTarget._data.Clear()
         ' Values are copied as strings, so later edits to either record do not affect the other.
         For Each sKey As String In Me._data.Keys
-            pTaget._data.Add(sKey, Me._data(sKey))
+            pTarget._data.Add(sKey, Me._data(sKey))
         Next
     End Sub
 

@@ -12,7 +12,7 @@ Public Class FitsGrid
     Dim selectedRowDict As New Dictionary(Of Integer, String)
     Private _SelectedColor As Color = Color.Yellow
 
-    Private mMutliSelectMode As Boolean = False
+    Private mMultiSelectMode As Boolean = False
 
     ''' <summary>
     ''' These hold the grid's settings from before multi-select mode, and MultiSelectMode restores
@@ -45,7 +45,7 @@ Public Class FitsGrid
             ' The Click handler added by MultiSelectMode moves to the new grid.
             RemoveHandler _Grid.Click, AddressOf Grid_Click
             _Grid = Value
-            If mMutliSelectMode Then AddHandler _Grid.Click, AddressOf Grid_Click
+            If mMultiSelectMode Then AddHandler _Grid.Click, AddressOf Grid_Click
         End Set
     End Property
     Public Property Cols() As Integer
@@ -1016,15 +1016,15 @@ Public Class FitsGrid
     ''' <remarks></remarks>
     Public Property MultiSelectMode() As Boolean
         Get
-            Return mMutliSelectMode
+            Return mMultiSelectMode
 
         End Get
         Set(value As Boolean)
             ' Settings are captured only when entering multi-select from normal mode. Setting True
             ' twice would otherwise save the multi-select settings themselves, and turning the
             ' mode off could never restore the originals.
-            Dim bWasMulti As Boolean = mMutliSelectMode
-            mMutliSelectMode = value
+            Dim bWasMulti As Boolean = mMultiSelectMode
+            mMultiSelectMode = value
             ' Moving the current row to -1 and clearing the dictionary happens in both directions,
             ' so every mode switch starts with nothing selected.
             CType(_Grid, C1FlexGridBase).Row = -1

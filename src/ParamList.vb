@@ -6,7 +6,7 @@ Public Class ParamList
     ''' <summary>
     ''' 參數字串
     ''' </summary>
-    Private _paramStrig As String = ""
+    Private _paramString As String = ""
 
     ''' <summary>
     ''' 參數清單

@@ -55,8 +55,8 @@ Partial Module bmBase
 
         ' An exception stops the loop, so later matches are left running and the result stays
         ' False. With no matching process the result is True.
-        For Each PReboot As Process In Process.GetProcessesByName(psFileName)
-            PReboot.Kill()
+        For Each lProcess As Process In Process.GetProcessesByName(psFileName)
+            lProcess.Kill()
         Next
         KillProcessFS = True
 L0:
@@ -71,7 +71,7 @@ L1:
     Public Function IsProcessRunning(ByVal FileName As String) As Boolean
         On Error GoTo L1
         Dim lsName As String
-        Dim PReboot As Process
+        Dim lProcess As Process
 
         IsProcessRunning = False
         lsName = FileName
@@ -83,12 +83,12 @@ L1:
         End If
         ' Fallback: a case-insensitive substring match against every window title and process
         ' name, so a partial name also counts as running.
-        For Each PReboot In Process.GetProcesses
-            Console.WriteLine("MainWindowTitle=>" & PReboot.MainWindowTitle)
-            Console.WriteLine("=>" & PReboot.ProcessName)
-            If InStr(PReboot.MainWindowTitle, lsName, CompareMethod.Text) > 0 Then _
+        For Each lProcess In Process.GetProcesses
+            Console.WriteLine("MainWindowTitle=>" & lProcess.MainWindowTitle)
+            Console.WriteLine("=>" & lProcess.ProcessName)
+            If InStr(lProcess.MainWindowTitle, lsName, CompareMethod.Text) > 0 Then _
                 IsProcessRunning = True : Exit Function
-            If InStr(PReboot.ProcessName, lsName, CompareMethod.Text) > 0 Then _
+            If InStr(lProcess.ProcessName, lsName, CompareMethod.Text) > 0 Then _
                 IsProcessRunning = True : Exit Function
 
         Next
@@ -102,10 +102,10 @@ L1:
 
     Public Sub ListProcessRunning()
         On Error GoTo L1
-        Dim PReboot As Process
+        Dim lProcess As Process
 
-        For Each PReboot In Process.GetProcesses
-            Console.WriteLine("ProcessName=>" & PReboot.ProcessName)
+        For Each lProcess In Process.GetProcesses
+            Console.WriteLine("ProcessName=>" & lProcess.ProcessName)
         Next
 L0:
         On Error GoTo 0
@@ -303,11 +303,11 @@ Public Class RoundButton
         Me.Refresh()
     End Sub
 
-    Private Sub RoundedButton_SizeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.SizeChanged
+    Private Sub RoundButton_SizeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.SizeChanged
         Me.Refresh()
     End Sub
 
-    Private Sub RoundedButton_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles Me.Paint
+    Private Sub RoundButton_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles Me.Paint
         Dim grPath As New GraphicsPath
         With grPath
             .AddEllipse(New Rectangle(0, 0, Me.Width, Me.Height))

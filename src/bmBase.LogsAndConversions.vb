@@ -56,52 +56,52 @@ Partial Module bmBase
     End Function
 
     Public Function HexDump(ByVal psText As String, Optional ByVal piLineLen As Integer = 10) As String
-        Dim lptr() As Byte
-        Dim lName As String
+        Dim laBytes() As Byte
+        Dim lsHex As String
 
         If psText = "" Then Return ""
 
-        lptr = System.Text.Encoding.Unicode.GetBytes(psText)
+        laBytes = System.Text.Encoding.Unicode.GetBytes(psText)
 
-        lName = HexDumpA(lptr, piLineLen)
+        lsHex = HexDumpA(laBytes, piLineLen)
 
-        Return lName
+        Return lsHex
     End Function
 
     Public Function HexOut(ByVal psText As String) As String
-        Dim lptr() As Byte
-        Dim lName As String
+        Dim laBytes() As Byte
+        Dim lsHex As String
 
         If psText = "" Then Return ""
 
-        lptr = System.Text.Encoding.Unicode.GetBytes(psText)
+        laBytes = System.Text.Encoding.Unicode.GetBytes(psText)
 
-        lName = HexDumpA(lptr, -1, "")
+        lsHex = HexDumpA(laBytes, -1, "")
 
-        Return lName
+        Return lsHex
     End Function
 
     Public Function HexDumpA(ByVal pByteArray() As Byte, Optional ByVal piLineLen As Integer = 10, Optional ByVal psSep As String = " ") As String
-        Dim lName As String
+        Dim lsHex As String
         Dim i As Integer
         Dim lsTmp As String
 
         If pByteArray.Length = 0 Then Return ""
-        lName = ""
+        lsHex = ""
 
 
         For i = 0 To pByteArray.Length - 1
             If piLineLen > 0 AndAlso i > 0 AndAlso i Mod piLineLen = 0 Then
-                lName = lName + vbCrLf
+                lsHex = lsHex + vbCrLf
             End If
 
             lsTmp = Hex(pByteArray(i))
             If lsTmp.Length = 1 Then lsTmp = "0" + lsTmp
 
-            lName = lName & lsTmp & psSep
+            lsHex = lsHex & lsTmp & psSep
         Next
 
-        Return lName
+        Return lsHex
     End Function
 
     Public Function Encrypt(strInput As String, Optional strKey As String = "ID_KIT") As String

@@ -274,14 +274,14 @@ ErrHand:
         lobjStream.Write(lbtaryStatus, 0, lbtaryStatus.Length)
 
         Dim lbtaryResult() As Byte = New Byte(1) {}
-        Dim lInt As Integer
-        lInt = lobjStream.Read(lbtaryResult, 0, lbtaryResult.Length)
+        Dim liReadLen As Integer
+        liReadLen = lobjStream.Read(lbtaryResult, 0, lbtaryResult.Length)
         Dim li_Byte As Integer
         li_Byte = System.Convert.ToInt32(lbtaryResult(0))
 
         Dim liBit As Integer
 
-        If lInt = 0 Then
+        If liReadLen = 0 Then
             psErrMsg = _T("無回應", "")
         Else
             If Not GetBit(li_Byte, 3, liBit) Then

@@ -135,7 +135,7 @@ ErrorHandler:
         Dim lyETX As Byte : lyETX = 3 ' End of Text
         Dim liNumBytesRead As Integer : liNumBytesRead = 0
         Dim laBuf(1024) As Byte
-        Dim liCopyedLen As Integer : liCopyedLen = 0
+        Dim liCopiedLen As Integer : liCopiedLen = 0
         Dim liETXIndex As Integer : liETXIndex = -1
         Dim lbStatus As Boolean : lbStatus = False
         Dim lsMsg As String : lsMsg = ""
@@ -198,12 +198,12 @@ ErrorHandler:
 
                 lsExpName = "04A"
 
-                If liCopyedLen = 0 Then
+                If liCopiedLen = 0 Then
                     ReDim lbyDataReceive(liETXIndex - 1)
                     System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, 0, liETXIndex)
                 Else
-                    ReDim Preserve lbyDataReceive(liCopyedLen + liETXIndex - 1)
-                    System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, liCopyedLen, liETXIndex)
+                    ReDim Preserve lbyDataReceive(liCopiedLen + liETXIndex - 1)
+                    System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, liCopiedLen, liETXIndex)
                 End If
 
                 If psUTF8MODE = "Y" Then
@@ -218,17 +218,17 @@ ErrorHandler:
                 lsExpName = "04B"
 
                 ' This is a partial reply, so the chunk is appended and reading continues.
-                ' liCopyedLen counts the bytes stored so far and is also where the next chunk is
+                ' liCopiedLen counts the bytes stored so far and is also where the next chunk is
                 ' copied.
-                If liCopyedLen = 0 Then
+                If liCopiedLen = 0 Then
                     ReDim lbyDataReceive(liNumBytesRead)
                     System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, 0, liNumBytesRead)
                 Else
-                    ReDim Preserve lbyDataReceive(liCopyedLen + liNumBytesRead)
-                    System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, liCopyedLen, liNumBytesRead)
+                    ReDim Preserve lbyDataReceive(liCopiedLen + liNumBytesRead)
+                    System.Buffer.BlockCopy(laBuf, 0, lbyDataReceive, liCopiedLen, liNumBytesRead)
                 End If
 
-                liCopyedLen = liCopyedLen + liNumBytesRead
+                liCopiedLen = liCopiedLen + liNumBytesRead
 
                 lsExpName = "06"
 
@@ -432,8 +432,8 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim lsMsg As String : lsMsg = ""
         Dim lsExpName As String : lsExpName = ""
-        Dim lForeColor As Drawing.Color
-        lForeColor = pLabel.BackColor
+        Dim lBackColor As Drawing.Color
+        lBackColor = pLabel.BackColor
         pLabel.BackColor = Color.Red
         pLabel.Text = psMsg
         If piCount > 0 Then
@@ -443,7 +443,7 @@ ErrorHandler:
         End If
         DoEvents()
         Pause(0.2)
-        pLabel.BackColor = lForeColor
+        pLabel.BackColor = lBackColor
 
 0:      On Error Resume Next
         Exit Sub
@@ -615,14 +615,14 @@ ErrorHandler:
 
         Dim lhWin As Integer : lhWin = 0
         Dim lsName As String : lsName = psProgName
-        Dim lRocess() As System.Diagnostics.Process
+        Dim laProcess() As System.Diagnostics.Process
 
 
         ' Process names have no .exe, e.g. "notepad". If none match, window titles are searched
         ' case-insensitively and the last matching process wins.
-        lRocess = System.Diagnostics.Process.GetProcessesByName(lsName)
-        If lRocess.Length > 0 Then
-            lhWin = lRocess(0).MainWindowHandle
+        laProcess = System.Diagnostics.Process.GetProcessesByName(lsName)
+        If laProcess.Length > 0 Then
+            lhWin = laProcess(0).MainWindowHandle
         Else
 
             For Each p In System.Diagnostics.Process.GetProcesses
@@ -897,13 +897,13 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Splits psTest after piLen bytes of the ANSI code page, where a double-byte character counts
+    ''' Splits psText after piLen bytes of the ANSI code page, where a double-byte character counts
     ''' as two. piLen must be at least 1 when the text is longer.
     ''' </summary>
-    Public Sub SplitFS(ByVal psTest As String, ByVal piLen As Integer, ByRef psLine1 As String, ByRef psLine2 As String)
+    Public Sub SplitFS(ByVal psText As String, ByVal piLen As Integer, ByRef psLine1 As String, ByRef psLine2 As String)
         On Error GoTo ErrorHandler
 
-        If psTest = "" Then
+        If psText = "" Then
             psLine1 = ""
             psLine2 = ""
             Exit Sub
@@ -918,7 +918,7 @@ ErrorHandler:
         Dim liChkLen As Integer
         Dim lsLine2Len As String
 
-        laUnicode = System.Text.Encoding.Unicode.GetBytes(psTest)
+        laUnicode = System.Text.Encoding.Unicode.GetBytes(psText)
         laBuf = System.Text.Encoding.Convert(System.Text.Encoding.Unicode,
                                                       System.Text.Encoding.Default,
                                                       laUnicode)
@@ -926,7 +926,7 @@ ErrorHandler:
         liLen = laBuf.Length
 
         If liLen <= piLen Then
-            psLine1 = psTest
+            psLine1 = psText
             psLine2 = ""
             Exit Sub
         End If

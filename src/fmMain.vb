@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 
 Public Class fmMain
     Private mGrid As FitsGrid
-    Private mDefCommadFile As String = App.Path & "\Commad.txt"
+    Private mDefCommandFile As String = App.Path & "\Commad.txt"
 
     Private socket As TcpClient
     Private stream As NetworkStream
@@ -42,12 +42,12 @@ Public Class fmMain
             .FixedCols = 2
             .FormatString = "|Flag| 指令"
             .Editable = C1.Win.C1FlexGrid.Classic.EditableSettings.flexEDKbdMouse
-            Call .LoadGrid(mDefCommadFile)
+            Call .LoadGrid(mDefCommandFile)
             Call .AutoSize(0, -1)
         End With
 
         Dim vt As String
-        If Not FileExists(mDefCommadFile) Then
+        If Not FileExists(mDefCommandFile) Then
             ' Tab-separated AddItem fills column 0, leaves Flag empty and puts the command in
             ' column 2. These sample rows appear only when no command file exists.
             vt = "1" & Chr(9) & Chr(9) & "BK35TCPCNT001111"
@@ -57,7 +57,7 @@ Public Class fmMain
             vt = "3" & Chr(9) & Chr(9) & "BK35SELECT00select * from menutype"
             Call fgCommand.AddItem(vt)
         Else
-            Call mGrid.LoadGrid(mDefCommadFile)
+            Call mGrid.LoadGrid(mDefCommandFile)
         End If
 
 L0:
@@ -97,7 +97,7 @@ L1:
         For i = 1 To mGrid.LastRow
             mGrid.Item(i, 1) = ""
         Next
-        Call mGrid.SaveToCSV(mDefCommadFile)
+        Call mGrid.SaveToCSV(mDefCommandFile)
         Call frmMsg.ShowMsg(" 存檔完成", "", False)
     End Sub
 
@@ -211,9 +211,9 @@ L1:
     ''' their flag blank.
     ''' </summary>
     Private Function ExecCommand(ByVal psCommand As String) As String
-        Dim vFrist As String
-        vFrist = Microsoft.VisualBasic.Left(psCommand, 1)
-        Select Case vFrist
+        Dim vFirst As String
+        vFirst = Microsoft.VisualBasic.Left(psCommand, 1)
+        Select Case vFirst
             Case " ", "'", "-", "*"
                 Return "XX"
         End Select
@@ -239,24 +239,24 @@ L1:
             data = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Default, System.Text.Encoding.Default.GetBytes(psCommand))
         End If
 
-        Dim vData1() As Byte
+        Dim vSendData() As Byte
         ' ReDim takes the upper bound, so the array is one byte longer than the payload. That last
         ' slot holds the 0x03 terminator, e.g. 5 command bytes become 6 bytes sent.
-        ReDim vData1(data.Length)
+        ReDim vSendData(data.Length)
         ' 複製資料至另一個新陣列
-        Buffer.BlockCopy(data, 0, vData1, 0, data.Length)
-        vData1(data.Length) = 3
+        Buffer.BlockCopy(data, 0, vSendData, 0, data.Length)
+        vSendData(data.Length) = 3
 
         Try
-            stream.Write(vData1, 0, vData1.Length)
+            stream.Write(vSendData, 0, vSendData.Length)
         Catch ex As Exception
             stream.Close()
             Return "99"
         End Try
         '等待回傳
-        Dim vAns2 As String = "99"
+        Dim vAns As String = "99"
         Dim vReceived() As Byte
-        Dim vReceivedByte1 As Integer = 0
+        Dim vReceivedBytes As Integer = 0
         ' An upper bound of 1024 gives 1025 bytes per Read.
         Dim vBuf(1024) As Byte
         Dim vBufLen As Integer = 0
@@ -264,10 +264,10 @@ L1:
         Do
             Try
                 ' 讀取接收到的資料到 buf 數組中
-                vReceivedByte1 = stream.Read(vBuf, 0, vBuf.Length)
+                vReceivedBytes = stream.Read(vBuf, 0, vBuf.Length)
                 ' Read returns 0 when the server closes the connection. The result then stays
                 ' "99".
-                If vReceivedByte1 <= 0 Then
+                If vReceivedBytes <= 0 Then
                     Exit Do
                 End If
 
@@ -301,33 +301,33 @@ L1:
                     ' The status is characters 11-12 of the reply, e.g. "BK35TCPCNT00..." yields
                     ' "00". It needs at least 12 bytes.
                     If vBufLen >= 12 Then
-                        vAns2 = Mid(vData, 11, 2)
+                        vAns = Mid(vData, 11, 2)
                     Else
-                        vAns2 = "99"
+                        vAns = "99"
                     End If
 
 
                     vBufLen = 0
-                    vReceivedByte1 = 0
+                    vReceivedBytes = 0
 
                     Exit Do
                 Else
                     If vBufLen = 0 Then
-                        ReDim vReceived(vReceivedByte1)
+                        ReDim vReceived(vReceivedBytes)
                         ' 複製資料至另一個新陣列
-                        Buffer.BlockCopy(vBuf, 0, vReceived, 0, vReceivedByte1)
+                        Buffer.BlockCopy(vBuf, 0, vReceived, 0, vReceivedBytes)
                     Else
-                        ReDim Preserve vReceived(vBufLen + vReceivedByte1)
-                        Buffer.BlockCopy(vBuf, 0, vReceived, vBufLen, vReceivedByte1)
+                        ReDim Preserve vReceived(vBufLen + vReceivedBytes)
+                        Buffer.BlockCopy(vBuf, 0, vReceived, vBufLen, vReceivedBytes)
                     End If
-                    vBufLen = vBufLen + vReceivedByte1
+                    vBufLen = vBufLen + vReceivedBytes
                 End If
             Catch ex As Exception
                 Call bmBase.WriteErr(ex)
                 Exit Do
             End Try
         Loop
-        Return vAns2
+        Return vAns
     End Function
 
 

@@ -184,7 +184,7 @@ L1:
         End If
     End Function
 
-    Private Sub fmMsg_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMsg_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
         ' Exit gets the focus first, so pressing Enter cancels rather than confirms.
         Me.ActiveControl = cmdExit

@@ -107,7 +107,7 @@ Public Class RMDB
         ' only ReturnCode still see a failure.
         pCommand.ReturnCode = "99"
         Dim baMsg() As Byte
-        Dim Abort As Boolean
+        Dim bComplete As Boolean
         ' Each command opens and closes its own TCP connection; no socket is kept between calls.
         Dim oTcpClient As New TcpClient()
         Try
@@ -144,7 +144,7 @@ Public Class RMDB
         baMsg = New Byte() {}
         Dim iBadReads As Integer = 0
         Dim iTotalRcved As Integer = 0
-        Abort = False
+        bComplete = False
         While True
             Dim baData As Byte()
             baData = New Byte(1024) {}
@@ -154,19 +154,19 @@ Public Class RMDB
                     Dim i As Int32 = nChannel.Read(baData, 0, baData.Length)
                     ' The buffer is freshly zeroed on every pass, so bytes past i are zero and
                     ' cannot match the &H3 terminator.
-                    Dim bFinish As Integer = Array.IndexOf(baData, ENDCHAR)
-                    If (bFinish >= 0) Then
+                    Dim iEndIndex As Integer = Array.IndexOf(baData, ENDCHAR)
+                    If (iEndIndex >= 0) Then
                         If iTotalRcved = 0 Then
-                            baMsg = New Byte(bFinish) {}
-                            System.Buffer.BlockCopy(baData, 0, baMsg, 0, bFinish)
+                            baMsg = New Byte(iEndIndex) {}
+                            System.Buffer.BlockCopy(baData, 0, baMsg, 0, iEndIndex)
                         Else
-                            ReDim Preserve baMsg(iTotalRcved + bFinish)
-                            System.Buffer.BlockCopy(baData, 0, baMsg, iTotalRcved, bFinish)
+                            ReDim Preserve baMsg(iTotalRcved + iEndIndex)
+                            System.Buffer.BlockCopy(baData, 0, baMsg, iTotalRcved, iEndIndex)
                         End If
-                        iTotalRcved += bFinish
+                        iTotalRcved += iEndIndex
                         WriteLog("baMsg.Len=>" & baMsg.Length, gLOGFile)
                         WriteLog("baMsg=>" & System.Text.Encoding.UTF8.GetString(baMsg, 0, baMsg.Length), gLOGFile)
-                        Abort = True
+                        bComplete = True
                         Exit While
                     End If
                     ' baMsg is always one byte longer than iTotalRcved, and the spare last byte is
@@ -191,7 +191,7 @@ Public Class RMDB
                 WriteErr(ex, "DoLoop=>Client Data Error.", gERRFile)
                 Exit While
             End Try
-            If Abort Then Exit While
+            If bComplete Then Exit While
         End While
         Try
             nChannel.Close()
@@ -200,9 +200,9 @@ Public Class RMDB
             DoEvents()
         Catch E As Exception
         End Try
-        ' Abort is True only once a terminator was seen. A read exception leaves it False, so
+        ' bComplete is True only once a terminator was seen. A read exception leaves it False, so
         ' nothing is parsed and False is returned.
-        If Abort Then
+        If bComplete Then
             Dim msg As String = ""
             If _UTF8Mode Then
                 ' Length - 1 drops the spare trailing byte, so only the iTotalRcved received bytes
@@ -219,7 +219,7 @@ Public Class RMDB
             pCommand.Count = ValFS(Mid(msg, 7 + RMCommand.CommandLens, 6))
             pCommand.ResponseData = Mid(msg, 13 + RMCommand.CommandLens)
         End If
-        Return Abort
+        Return bComplete
     End Function
 
 #End Region
