@@ -19,7 +19,7 @@ Partial Friend Module bmBase
                 If pvCDtype = "LED8N" Then
                     lBaudrate = 2400
                 End If
-                If PortOpen(psCDPort, hPort, lBaudrate, 0, 1000) = False Then
+                If PortOpen(psCDPort, hPort, lBaudrate, NOPARITY, 1000) = False Then
                     sMsg = _T("客顯器通訊埠開啟錯誤:" & psCDPort, "")
                     WriteLog(sMsg)
                 Else

@@ -228,10 +228,7 @@ L1:
         Public nFileSizeLow As Integer
         Public dwReserved0 As Integer
         Public dwReserved1 As Integer
-        ''' <summary>
-        ''' 260 is the Win32 MAX_PATH, so this field has the fixed size the native layout expects.
-        ''' </summary>
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=260)> _
+        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=MAX_PATH)> _
         Public cFileName As String
         <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=14)> _
         Public cAlternate As String

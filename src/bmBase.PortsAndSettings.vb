@@ -38,7 +38,7 @@ PROC_ERR:
     Public Function PortOpen(ByVal psPort As String, _
                                  ByRef piPtr As IntPtr, _
                                 Optional ByVal piBaudRate As Integer = 9600, _
-                                Optional ByVal piParity As Integer = 0, _
+                                Optional ByVal piParity As Integer = NOPARITY, _
                                 Optional ByVal piTimeOut As Integer = 1000) As Boolean
 
         Dim lsPort As String

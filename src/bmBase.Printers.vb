@@ -188,7 +188,7 @@ ErrHand:
         Dim lsReturn As String
 
         On Error GoTo ErrHand
-        If Not PortOpen(psPort, lhPort, 9600, 0, 1000) Then
+        If Not PortOpen(psPort, lhPort, 9600, NOPARITY, 1000) Then
             MsgBox("ClearPrintJob_TM 無法開啟:" & psPort)
             GoTo EndLine
         End If
@@ -334,7 +334,7 @@ ErrHand:
                 GoTo EndLine
         End Select
 
-        If Not PortOpen(psComPort, lhPort, 9600, 0, 1000) Then
+        If Not PortOpen(psComPort, lhPort, 9600, NOPARITY, 1000) Then
             lsMsg = _T("無法開啟連接埠:", "") & psComPort
             psErrMsg = lsMsg
             GoTo EndLine
@@ -553,7 +553,7 @@ ErrHand:
         End Select
         DoEvents()
 
-        If Not PortOpen(psComPort, lhPort, 9600, 0, 1000) Then
+        If Not PortOpen(psComPort, lhPort, 9600, NOPARITY, 1000) Then
             lsErrMsg = _T("Open error: " & psComPort, "")
             GoTo EndLine
         End If
@@ -841,8 +841,7 @@ ErrHand:
         SendFTP = False
 
         'Open a connection with a FTP server  
-        'INTERNET_OPEN_TYPE_DIRECT=1  
-        llInetHan = InternetOpen("WININET", 1, vbNullString, vbNullString, 0)
+        llInetHan = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, vbNullString, vbNullString, 0)
         If llInetHan = 0 Then
             lsMsg = _T("無法開啟連線", "")
             GoTo EndLine

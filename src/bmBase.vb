@@ -269,10 +269,10 @@ ErrorHandler:
         lsFTPUser = getIni("FTPUser")
         lsFTPPwd = getIni("FTPPwd")
 
-        lhConnection = InternetConnect(lhSession, lsFTPIP, INTERNET_DEFAULT_FTP_PORT, lsFTPUser, lsFTPPwd, 1, 0, 0)
+        lhConnection = InternetConnect(lhSession, lsFTPIP, INTERNET_DEFAULT_FTP_PORT, lsFTPUser, lsFTPPwd, INTERNET_SERVICE_FTP, 0, 0)
         If lhConnection <= 0 Then
             Dim lsFTPIP2 As String = "ftp2.update-host.example"
-            lhConnection = InternetConnect(lhSession, lsFTPIP2, INTERNET_DEFAULT_FTP_PORT, lsFTPUser, lsFTPPwd, 1, 0, 0)
+            lhConnection = InternetConnect(lhSession, lsFTPIP2, INTERNET_DEFAULT_FTP_PORT, lsFTPUser, lsFTPPwd, INTERNET_SERVICE_FTP, 0, 0)
             If lhConnection <= 0 Then
                 lsMsg = _T("無法登入FTP:", gLangNo) & lsFTPIP & "/" & lsFTPIP2
                 MsgBox(lsMsg)

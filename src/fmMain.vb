@@ -50,11 +50,11 @@ Public Class fmMain
         If Not FileExists(mDefCommandFile) Then
             ' Tab-separated AddItem fills column 0, leaves Flag empty and puts the command in
             ' column 2. These sample rows appear only when no command file exists.
-            vt = "1" & Chr(9) & Chr(9) & "BK35TCPCNT001111"
+            vt = "1" & vbTab & vbTab & "BK35TCPCNT001111"
             Call fgCommand.AddItem(vt)
-            vt = "2" & Chr(9) & Chr(9) & "BK35SELECT00select * from xxParam"
+            vt = "2" & vbTab & vbTab & "BK35SELECT00select * from xxParam"
             Call fgCommand.AddItem(vt)
-            vt = "3" & Chr(9) & Chr(9) & "BK35SELECT00select * from menutype"
+            vt = "3" & vbTab & vbTab & "BK35SELECT00select * from menutype"
             Call fgCommand.AddItem(vt)
         Else
             Call mGrid.LoadGrid(mDefCommandFile)
@@ -220,7 +220,7 @@ L1:
 
         ' "^" in the grid stands for a tab, so fields can be typed in one cell. Replies get the
         ' reverse mapping before display.
-        psCommand = Replace(psCommand, "^", Chr(9))
+        psCommand = Replace(psCommand, "^", vbTab)
 
 
         If socket Is Nothing OrElse Not socket.Connected Then
