@@ -80,16 +80,14 @@ Public Class FitsConnection
     Public Sub SetDBType(Optional ByVal psCntStr As String = "")
         Dim vCntStr As Object
         Dim vProvider As String = ""
-        Dim vProvider2 As Object
         If (psCntStr = "") Then
-            vProvider2 = mCnt.Provider
             vCntStr = mCnt.ConnectionString
             If (InStr(1, vCntStr, "PostgreSQL", CompareMethod.Text) > 1) Then
                 vProvider = "POSTGRE"
             ElseIf (InStr(1, vCntStr, "SQLite3", CompareMethod.Text) > 1) Then
                 vProvider = "SQLITE3"
             Else
-                vProvider = UCase(Left(vProvider2, 7))
+                vProvider = UCase(Left(mCnt.Provider, 7))
             End If
         Else
             If (InStr(1, psCntStr, "PostgreSQL", CompareMethod.Text) > 1) Then

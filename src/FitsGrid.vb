@@ -404,7 +404,7 @@ Public Class FitsGrid
     Private Function GetValue(ByVal pField As ADODB.Field) As String
         ' Concatenating with "" turns a null field into an empty string instead of throwing.
         Dim s As String = pField.Value & ""
-        Select Case CType(pField.Type, ADODB.DataTypeEnum)
+        Select Case pField.Type
             Case _
                 ADODB.DataTypeEnum.adBigInt, ADODB.DataTypeEnum.adCurrency, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adDouble, _
                 ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adSingle, ADODB.DataTypeEnum.adSmallInt, _
@@ -565,7 +565,6 @@ Public Class FitsGrid
             WriteLog("LoadExcel-" & _T("檔案不存在", "") & ":" & psFileName)
             Return False
         End If
-        Dim sckFS As String = FormatString
         Try
             Dim xGrid As New C1FlexGridClassic, i As Integer, j As Integer
             If psSheetName = "" Then

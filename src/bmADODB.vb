@@ -202,8 +202,6 @@ ErrorHand:
                               ByRef psNoStr As String, _
                               ByRef pCnt As ADODB.Connection) As Boolean
         Dim rst As ADODB.Recordset
-        Dim ssiNoNext As Integer
-        Dim vNoStr As String
 
         rst = New ADODB.Recordset
         vSQL = "Select * From xxNO Where NoCode = " & QuotStr(psNoCode, False) & _

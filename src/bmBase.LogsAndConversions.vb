@@ -57,28 +57,22 @@ Partial Module bmBase
 
     Public Function HexDump(ByVal psText As String, Optional ByVal piLineLen As Integer = 10) As String
         Dim laBytes() As Byte
-        Dim lsHex As String
 
         If psText = "" Then Return ""
 
         laBytes = System.Text.Encoding.Unicode.GetBytes(psText)
 
-        lsHex = HexDumpA(laBytes, piLineLen)
-
-        Return lsHex
+        Return HexDumpA(laBytes, piLineLen)
     End Function
 
     Public Function HexOut(ByVal psText As String) As String
         Dim laBytes() As Byte
-        Dim lsHex As String
 
         If psText = "" Then Return ""
 
         laBytes = System.Text.Encoding.Unicode.GetBytes(psText)
 
-        lsHex = HexDumpA(laBytes, -1, "")
-
-        Return lsHex
+        Return HexDumpA(laBytes, -1, "")
     End Function
 
     Public Function HexDumpA(ByVal pByteArray() As Byte, Optional ByVal piLineLen As Integer = 10, Optional ByVal psSep As String = " ") As String

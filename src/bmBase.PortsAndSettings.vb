@@ -398,7 +398,6 @@ PROC_ERR:
         Catch ex As Exception
             ErrorSave("ClearFile", "")
         End Try
-        _T("SSS")
     End Sub
 
     Public Sub InitFormText(ByRef fm As Form)

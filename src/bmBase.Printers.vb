@@ -277,7 +277,7 @@ ErrHand:
         Dim liReadLen As Integer
         liReadLen = lobjStream.Read(lbtaryResult, 0, lbtaryResult.Length)
         Dim li_Byte As Integer
-        li_Byte = System.Convert.ToInt32(lbtaryResult(0))
+        li_Byte = lbtaryResult(0)
 
         Dim liBit As Integer
 

@@ -132,7 +132,6 @@ ErrorHandler:
         Dim lbyDataToSend() As Byte
         Dim lbyDataReceive() As Byte
         Dim lbyDataSent() As Byte
-        Dim lyETX As Byte : lyETX = 3 ' End of Text
         Dim liNumBytesRead As Integer : liNumBytesRead = 0
         Dim laBuf(1024) As Byte
         Dim liCopiedLen As Integer : liCopiedLen = 0

@@ -15,8 +15,6 @@ Public Class fmMain
 
     Private Sub fmMain_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
         On Error GoTo L1
-        Dim vAns As String = ""
-        Dim vFgName As String = ""
 
         Call InitGlobal("", App.Path)
 
@@ -107,13 +105,11 @@ L1:
             .Filter = "指令檔|*.txt"
 
             If .ShowDialog = System.Windows.Forms.DialogResult.OK Then
-                Dim vFileName As String
-                vFileName = .FileName
                 Dim i As Integer
                 For i = 1 To mGrid.LastRow
                     mGrid.Item(i, 1) = ""
                 Next
-                Call mGrid.SaveToCSV(vFileName)
+                Call mGrid.SaveToCSV(.FileName)
                 Call frmMsg.ShowMsg(" 存檔完成", "", False)
             End If
         End With
@@ -125,9 +121,7 @@ L1:
             .Filter = "指令檔|*.txt"
 
             If .ShowDialog = System.Windows.Forms.DialogResult.OK Then
-                Dim vFileName As String
-                vFileName = .FileName
-                mGrid.LoadGrid(vFileName)
+                mGrid.LoadGrid(.FileName)
             End If
         End With
     End Sub
@@ -227,8 +221,6 @@ L1:
             bmBase.WriteLog("尚未建立連線,指令=" & psCommand)
             Return "99"
         End If
-
-        Dim vChr9 As String = Chr(3)
 
         Dim data() As Byte
         ' UTF-8 mode converts the UTF-16 text itself, so every character reaches the server. The

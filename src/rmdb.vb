@@ -142,7 +142,6 @@ Public Class RMDB
             Return False
         End Try
         baMsg = New Byte() {}
-        Dim iBadReads As Integer = 0
         Dim iTotalRcved As Integer = 0
         bComplete = False
         While True
@@ -382,7 +381,6 @@ Public Class RMDB
     End Sub
 
     Public Function DelByKey(ByVal psTableName As String, ByVal psKeyField As String, ByVal psKey As String) As Boolean
-        Dim pErr As Exception
         Dim sSQL As String
         sSQL = "DELETE From " & psTableName
         If mType = DBType.Postgres Then
@@ -393,37 +391,32 @@ Public Class RMDB
         Try
             Execute(sSQL)
         Catch ex As Exception
-            pErr = ex
-            WriteErr(pErr, "DelByKey", sSQL)
+            WriteErr(ex, "DelByKey", sSQL)
             Return False
         End Try
         Return True
     End Function
     Public Function DelByRNo(ByVal psTableName As String, ByVal piRNo As Long) As Boolean
-        Dim pErr As Exception
         Dim sSQL As String
         sSQL = "DELETE From " & psTableName
         sSQL = sSQL & " WHERE rno = " & piRNo
         Try
             Execute(sSQL)
         Catch ex As Exception
-            pErr = ex
-            WriteErr(pErr, "DelByRNo", sSQL)
+            WriteErr(ex, "DelByRNo", sSQL)
             Return False
         End Try
         Return True
 
     End Function
     Public Function GetRecByRNo(ByVal psTableName As String, ByVal piRNo As Long) As RMRST
-        Dim pErr As Exception
         Dim sSQL As String
         sSQL = "select *  From " & psTableName
         sSQL = sSQL & " WHERE rno = " & piRNo
         Try
             Return Execute(sSQL)
         Catch ex As Exception
-            pErr = ex
-            WriteErr(pErr, "DelByRNo", sSQL)
+            WriteErr(ex, "DelByRNo", sSQL)
             Return Nothing
         End Try
     End Function
